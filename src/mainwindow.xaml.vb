@@ -60,8 +60,8 @@ Public Class MainWindow
         Dim Hi As Integer
 
         Try
-            Wid = img.Width
-            Hi = img.Height
+            Wid = img.PixelWidth
+            Hi = img.PixelHeight
             ' Every Media other than "DVD" (BD, 4K, HDDVD) uses the Blu-ray rules below, where
             ' height plays no part in Large.
             If Media = "DVD" Then
@@ -279,7 +279,8 @@ Public Class MainWindow
         If dlg.ShowDialog Then
             ' The grid's own sort from header clicks is cleared before the dialog's order is set
             ' on the DataView.
-            System.Windows.Data.CollectionViewSource.GetDefaultView(grdResult.ItemsSource).SortDescriptions.Clear()
+            ' After a load, or while covers are checked, the grid has no items source and no view.
+            If grdResult.ItemsSource IsNot Nothing Then System.Windows.Data.CollectionViewSource.GetDefaultView(grdResult.ItemsSource).SortDescriptions.Clear()
             m_DataTable.DefaultView.Sort = dlg.SortOrder
             grdResult.ItemsSource = m_DataTable.DefaultView
         End If
@@ -303,12 +304,18 @@ Public Class MainWindow
             Me.m_NumberOfProfiles = Me.m_Profiles.Count
         Catch ex As Exception
             clsError.ShowError(ex)
+            ' Completion then reports the failure and leaves cover selection off.
+            e.Cancel = True
         End Try
     End Sub
 
     Private Sub m_bgwLoad_RunWorkerCompleted(sender As Object, e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles m_bgwLoad.RunWorkerCompleted
         'Setup to select desired set of covers
         Try
+            If e.Cancelled Then
+                txtStatus.Text = "Xml file not loaded"
+                Exit Sub
+            End If
             txtStatus.Text = "Xml file loaded - select front or back covers"
             txtStatus.Background = System.Windows.Media.Brushes.LightGreen
 
@@ -473,7 +480,7 @@ Public Class MainWindow
             Loop
             SetItemsSource(Me.m_DataTable.DefaultView)
             txtStatus.Text = String.Empty
-            Me.txtNumSelected.Text = String.Format("{0} profiles", Me.m_DataTable.Rows.Count)
+            Me.txtNumSelected.Text = String.Format("{0} profiles", grdResult.Items.Count)
             Me.mnuFilters.IsEnabled = True
             Bugger("All done")
         Catch ex As Exception

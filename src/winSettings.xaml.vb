@@ -96,6 +96,7 @@ Public Class winSettings
             ' A trailing backslash is added, so C:\Covers is stored as C:\Covers\, and Cancel
             ' leaves the text unchanged.
             If fldr.ShowDialog = System.Windows.Forms.DialogResult.OK Then txtImagePath.Text = fldr.SelectedPath & "\"
+            fldr.Dispose()
             fldr = Nothing
 
         Catch ex As Exception

@@ -14,7 +14,7 @@ Public Class ucSortSlat
         End Set
     End Property
 
-    Public Property isChecked As Boolean
+    Public Property IsChecked As Boolean
         Get
             Return chkItem.IsChecked
         End Get

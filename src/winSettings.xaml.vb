@@ -105,7 +105,7 @@ Public Class winSettings
 
     End Sub
 
-    Private Sub xxx_LostFocus(sender As Object, e As RoutedEventArgs) Handles txtBdMinHeight.LostFocus, txtBdMinWidth.LostFocus, txtDvdMinHeight.LostFocus, txtDvdMinWidth.LostFocus, txtMaxsize.LostFocus, txtMinsize.LostFocus
+    Private Sub txtNumber_LostFocus(sender As Object, e As RoutedEventArgs) Handles txtBdMinHeight.LostFocus, txtBdMinWidth.LostFocus, txtDvdMinHeight.LostFocus, txtDvdMinWidth.LostFocus, txtMaxsize.LostFocus, txtMinsize.LostFocus
 
         Try
 
@@ -132,7 +132,7 @@ Public Class winSettings
 
     End Sub
 
-    Private Sub xxx_GotFocus(sender As Object, e As RoutedEventArgs) Handles txtDvdMinWidth.GotFocus, txtDvdMinHeight.GotFocus, txtBdMinWidth.GotFocus, txtBdMinHeight.GotFocus, txtMinsize.GotFocus, txtMaxsize.GotFocus
+    Private Sub txtNumber_GotFocus(sender As Object, e As RoutedEventArgs) Handles txtDvdMinWidth.GotFocus, txtDvdMinHeight.GotFocus, txtBdMinWidth.GotFocus, txtBdMinHeight.GotFocus, txtMinsize.GotFocus, txtMaxsize.GotFocus
 
         Try
 

@@ -70,7 +70,7 @@ Public Class winSort
                     SortSlat = lstSorter.Items(index)
                     If SortSlat.SortName = element0 Then
                         lstSorter.Items.RemoveAt(index)
-                        SortSlat.isChecked = True
+                        SortSlat.IsChecked = True
                         If SortType = "DESC" Then SortSlat.IsAscending = False
                         lstSorter.Items.Insert(Position, SortSlat)
                         Position += 1

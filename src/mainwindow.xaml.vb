@@ -290,11 +290,7 @@ Public Class MainWindow
         Try
             Dim xmlD As New XmlDocument
             xmlD.Load(Me.m_FileName)
-            Dim xmlCollection As XmlNode
-            Dim xmlSelection As String
-
-            xmlSelection = "Collection"
-            xmlCollection = xmlD.SelectSingleNode(xmlSelection)
+            Dim xmlCollection As XmlNode = xmlD.SelectSingleNode("Collection")
             ' Only a document whose root element is Collection passes. Its DVD children are the
             ' profiles.
             If xmlCollection Is Nothing Then Throw New Exception("Not a valid DVD Profiler export file!")
@@ -448,7 +444,6 @@ Public Class MainWindow
                                                                                                    ' no image object crosses threads.
                                                                                                    row_data.ImageType = ComputeImageType(img, Media)
                                                                                                    rowQueue.Enqueue(row_data)
-                                                                                                   Dim cnt = rowQueue.Count
                                                                                                End If
                                                                                            End Sub))
             Bugger("rowQueue filled")

@@ -59,7 +59,6 @@ Public Class winSort
             Items = m_SortOrder.Replace("]", "").Replace("[", "").Split(",")
             For Each Item As String In Items
                 Dim element As String() = Item.Trim.Split(" ")
-                Dim element0 As String = element(0)
                 ' A missing direction means ascending, and any word other than DESC also leaves it
                 ' ascending.
                 SortType = "ASC"
@@ -68,7 +67,7 @@ Public Class winSort
                 ' advancing Position.
                 For index = 0 To lstSorter.Items.Count - 1
                     SortSlat = lstSorter.Items(index)
-                    If SortSlat.SortName = element0 Then
+                    If SortSlat.SortName = element(0) Then
                         lstSorter.Items.RemoveAt(index)
                         SortSlat.IsChecked = True
                         If SortType = "DESC" Then SortSlat.IsAscending = False

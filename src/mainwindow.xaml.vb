@@ -338,9 +338,9 @@ Public Class MainWindow
             ' Add max size
             If m_LessMax Then
                 If fltr <> String.Empty Then fltr &= " and "
-                ' ImageClass holds the ImageType number, so "< 3" keeps Unidentified, Small and
-                ' Suspect and drops Normal and Large.
-                fltr &= "(ImageClass < 3)"
+                ' ImageClass holds the ImageType number, so below Normal keeps Unidentified, Small
+                ' and Suspect and drops Normal and Large.
+                fltr &= String.Format("({0} < {1})", cCol_Type, CInt(ImageType.Normal))
             End If
 
             If fltr <> String.Empty Then fltr &= " and "
